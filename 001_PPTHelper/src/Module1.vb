@@ -405,7 +405,6 @@ Module Module1
                     Dim slRrange = itfPresentation.PrintOptions.Ranges.Add(nSlideFirst, nSlideLast)
 
                     _rc = ExportPPTFile(itfPresentation, slRrange)
-                    _rc = True
 
                     MsgToLog(" ConvertPPTFile(): PrintOut succeed")
                 Next i
