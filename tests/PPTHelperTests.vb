@@ -58,11 +58,12 @@ Public Class PPTHelperTests
     Public Sub PrintFailuresEndWithZero()
         Dim deck = h.MakeDeck(2), notZip = Path.Combine(h.Dir, "text.pptx")
         File.WriteAllText(notZip, "not a zip")
+        Dim log = Path.Combine(h.Dir, "fail.log")
         For Each args In {({deck, "Office", "0"}), ({deck, "", "1"}), ({Path.Combine(h.Dir, "missing.pptx"), "Office", "1"}), ({notZip, "Office", "1"})}
-            Dim log = "fail.log"
-            Dim r = h.Run("PPTHelper", "print", args(0), args(1), args(2), "1", "all", log)
+            File.Delete(log)
+            Dim r = h.Run("PPTHelper", "print", args(0), args(1), args(2), "1", "all", "fail.log")
             Assert.Equal((0, ""), r)
-            Assert.Contains("ClosePPTHelperApp( 'FAIL!' )", File.ReadAllText(Path.Combine(h.Dir, log)))
+            Assert.Contains("ClosePPTHelperApp( 'FAIL!' )", File.ReadAllText(log))
         Next
         Dim few = h.Run("PPTHelper", "print", deck)
         Assert.Equal(0, few.Code)
