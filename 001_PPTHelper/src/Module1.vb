@@ -372,7 +372,7 @@ Module Module1
         End Try
 
         If _rc Then
-            MsgToLog("  ExportPPTFile(): Document is exported to '" & m_sOutputFilePath & "'.")
+            MsgToLog("  ExportPPTFile(): Document is exported to '" & _file_to_save & "'.")
         Else
             MsgToLog("  ExportPPTFile(): Document export attempt failed!'")
         End If
@@ -405,6 +405,7 @@ Module Module1
                     Dim slRrange = itfPresentation.PrintOptions.Ranges.Add(nSlideFirst, nSlideLast)
 
                     _rc = ExportPPTFile(itfPresentation, slRrange)
+                    If Not _rc Then Exit For
 
                     MsgToLog(" ConvertPPTFile(): PrintOut succeed")
                 Next i
