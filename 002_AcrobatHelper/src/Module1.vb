@@ -82,38 +82,38 @@ Module Module1
         If d.Open(sAppPath, "") = True Then
             'Get pages count
             Dim docJS As Object, docPageCount As Object
-            docJS = d.GetPDDoc()
-            docPageCount = docJS.GetNumPages()
-
-            'Get JS object from document
-            Dim jsObj As Object = docJS.GetJSObject()
-
-            'Set parameters for printing
-            Dim printParams As Object = jsObj.getPrintParams()
-
-            'Show no dialog windows during printing
-            printParams.interactive = printParams.constants.interactionLevel.silent
-            'Resize pages
-            printParams.pageHandling = printParams.constants.handling.shrink
-            'Use postscript
-            printParams.printAsImage = False
-            'Rasterize pages
-            If bUsePrinting <> 0 Then
-                printParams.printAsImage = True
-                printParams.bitmapDPI = 600
-            End If
-            'Pass printer name
-            printParams.printerName = sPrinterName
-
-            'Pass page range
-            If ver.bPrintAll = True Then
-                printParams.firstPage = 0
-                ' Pages are zero-based: a 5-page file prints pages 0 to 4.
-                printParams.lastPage = docPageCount - 1
-            End If
-
-            'Print the document 'nRepeatPrintCount' number of times
             Try
+                docJS = d.GetPDDoc()
+                docPageCount = docJS.GetNumPages()
+
+                'Get JS object from document
+                Dim jsObj As Object = docJS.GetJSObject()
+
+                'Set parameters for printing
+                Dim printParams As Object = jsObj.getPrintParams()
+
+                'Show no dialog windows during printing
+                printParams.interactive = printParams.constants.interactionLevel.silent
+                'Resize pages
+                printParams.pageHandling = printParams.constants.handling.shrink
+                'Use postscript
+                printParams.printAsImage = False
+                'Rasterize pages
+                If bUsePrinting <> 0 Then
+                    printParams.printAsImage = True
+                    printParams.bitmapDPI = 600
+                End If
+                'Pass printer name
+                printParams.printerName = sPrinterName
+
+                'Pass page range
+                If ver.bPrintAll = True Then
+                    printParams.firstPage = 0
+                    ' Pages are zero-based: a 5-page file prints pages 0 to 4.
+                    printParams.lastPage = docPageCount - 1
+                End If
+
+                'Print the document 'nRepeatPrintCount' number of times
                 Dim z As Integer
                 ' A count of zero or less prints nothing but still reports success.
                 For z = 1 To nRepeatPrintCount
