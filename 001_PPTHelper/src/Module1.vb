@@ -27,7 +27,7 @@ Module Module1
         Public Function GetItemsQuantity() As Integer
             Return m_Items.Count
         End Function
-        Public Function GeItem(i As Integer) As CPagesRangeItem
+        Public Function GetItem(i As Integer) As CPagesRangeItem
             If (i < 0) Or (i > GetItemsQuantity()) Then
                 Throw New ApplicationException
             End If
@@ -91,7 +91,7 @@ Module Module1
     End Class
 
     Private m_nCopiesToPrint As Integer = 0
-    Private m_bOwervriteExistingFile As Boolean = False
+    Private m_bOverwriteExistingFile As Boolean = False
 
     Private m_PagesRange As New CPagesRange
     Private m_sLogFilePath As String = "no"
@@ -191,7 +191,7 @@ Module Module1
             m_sOutputFMT = (Args.GetValue(3)).ToLower
             m_PagesRange.Add(Args.GetValue(4))
             m_sOutputFilePath = Args.GetValue(5)
-            m_bOwervriteExistingFile = Convert.ToBoolean(Convert.ToInt32(Args.GetValue(6)))
+            m_bOverwriteExistingFile = Convert.ToBoolean(Convert.ToInt32(Args.GetValue(6)))
             m_sLogFilePath = (Args.GetValue(7)).ToString.ToLower
 
             _rc = True
@@ -298,8 +298,8 @@ Module Module1
                 ' stops the loop, but ranges already printed still count as success. With 10
                 ' slides, "8-20" prints slides 8 to 10.
                 For i As Integer = 0 To (nItemsQuantity - 1)
-                    nSlideFirst = Maximum(1, m_PagesRange.GeItem(i).nPageFirst)
-                    nSlideLast = m_PagesRange.GeItem(i).nPageLast
+                    nSlideFirst = Maximum(1, m_PagesRange.GetItem(i).nPageFirst)
+                    nSlideLast = m_PagesRange.GetItem(i).nPageLast
                     If (nSlideFirst > nSlidesCount) Then
                         MsgToLog(" PrintPPTFile(): Slides range '" & nSlideFirst & "-" & nSlideLast & "' is out of the document!")
                         Exit For
@@ -327,19 +327,19 @@ Module Module1
     ''' Given "out.pdf" when it exists, this tries "out 1.pdf", then "out 2.pdf", and so on until a
     ''' name is free. The path must contain a "."; otherwise Substring throws.
     ''' </summary>
-    Private Function CreateUnicueFileName(ByRef sSrcPath As String) As String
-        Dim sSufix As String = sSrcPath.Substring(sSrcPath.LastIndexOf("."))
+    Private Function CreateUniqueFileName(ByRef sSrcPath As String) As String
+        Dim sSuffix As String = sSrcPath.Substring(sSrcPath.LastIndexOf("."))
 
-        Dim sName As String = sSrcPath.Substring(0, sSrcPath.Length - sSufix.Length)
+        Dim sName As String = sSrcPath.Substring(0, sSrcPath.Length - sSuffix.Length)
         Dim sRes As String = sSrcPath
         Dim Index As Integer = 1
         While System.IO.File.Exists(sRes)
-            sRes = sName & " " & Index & sSufix
+            sRes = sName & " " & Index & sSuffix
             Index += 1
         End While
         Return sRes
     End Function
-    Private Function ExportPPTFile(ByRef itfPresentation As Object, ByRef slRrange As Object) As Boolean
+    Private Function ExportPPTFile(ByRef itfPresentation As Object, ByRef slRange As Object) As Boolean
         Dim _rc As Boolean = False
         Dim _is_pdf_a As Boolean = False
 
@@ -358,12 +358,12 @@ Module Module1
 
         ' Every range is exported to the same output path. Without overwrite, each range gets its
         ' own numbered name. With overwrite, each range replaces the file from the one before.
-        If (m_bOwervriteExistingFile = False) Then
-            _file_to_save = CreateUnicueFileName(_file_to_save)
+        If (m_bOverwriteExistingFile = False) Then
+            _file_to_save = CreateUniqueFileName(_file_to_save)
         End If
 
         Try
-            itfPresentation.ExportAsFixedFormat(_file_to_save, _file_format, 2, 0, , , -1, slRrange, 4, , , , , , _is_pdf_a, )
+            itfPresentation.ExportAsFixedFormat(_file_to_save, _file_format, 2, 0, , , -1, slRange, 4, , , , , , _is_pdf_a, )
 
             _rc = True
         Catch ex As Exception
@@ -390,8 +390,8 @@ Module Module1
                 Dim nSlideLast As Integer
 
                 For i As Integer = 0 To (nItemsQuantity - 1)
-                    nSlideFirst = Maximum(1, m_PagesRange.GeItem(i).nPageFirst)
-                    nSlideLast = m_PagesRange.GeItem(i).nPageLast
+                    nSlideFirst = Maximum(1, m_PagesRange.GetItem(i).nPageFirst)
+                    nSlideLast = m_PagesRange.GetItem(i).nPageLast
                     If (nSlideFirst > nSlidesCount) Then
                         MsgToLog(" ConvertPPTFile(): Slides range '" & nSlideFirst & "-" & nSlideLast & "' is out of the document!")
                         Exit For
@@ -402,9 +402,9 @@ Module Module1
 
                     ' The slide range is created through PrintOptions.Ranges and passed to the
                     ' export as its range object.
-                    Dim slRrange = itfPresentation.PrintOptions.Ranges.Add(nSlideFirst, nSlideLast)
+                    Dim slRange = itfPresentation.PrintOptions.Ranges.Add(nSlideFirst, nSlideLast)
 
-                    _rc = ExportPPTFile(itfPresentation, slRrange)
+                    _rc = ExportPPTFile(itfPresentation, slRange)
                     If Not _rc Then Exit For
 
                     MsgToLog(" ConvertPPTFile(): PrintOut succeed")
