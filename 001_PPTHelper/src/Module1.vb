@@ -206,9 +206,9 @@ Module Module1
     Private Function ProcessPPTFile() As Boolean
         Dim _rc As Boolean = False
         Dim itfDocument As Object
-        Dim itf As Object
+        Dim itfApplication As Object
         Try
-            itf = CreateObject(sCOMServerName)
+            itfApplication = CreateObject(sCOMServerName)
             MsgToLog("ProcessPPTFile(): Instance is created: 'PowerPoint.Application'.")
         Catch ex As Exception
             MsgToLog("ProcessPPTFile(): 'PowerPoint.Application' instance creation failed! Exception message: '" & ex.Message & "'.")
@@ -216,13 +216,13 @@ Module Module1
         End Try
 
         Try
-            itf.DisplayAlerts = 1
-            itfDocument = itf.Presentations.Open(m_sPPTFile, 1, 0, 0)
+            itfApplication.DisplayAlerts = 1
+            itfDocument = itfApplication.Presentations.Open(m_sPPTFile, 1, 0, 0)
             MsgToLog("ProcessPPTFile(): Document is loaded: '" & m_sPPTFile & "'.")
         Catch ex As Exception
             MsgToLog("ProcessPPTFile(): '" & m_sPPTFile & "' file loading failed! Exception message: '" & ex.Message & "'.")
             ' Quitting here keeps a failed load from leaving the application instance running.
-            itf.Quit()
+            itfApplication.Quit()
             Return False
         End Try
 
@@ -246,7 +246,7 @@ Module Module1
         End If
 
         itfDocument.Close()
-        itf.Quit()
+        itfApplication.Quit()
 
         Return _rc
     End Function
