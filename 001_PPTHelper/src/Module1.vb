@@ -160,7 +160,7 @@ Module Module1
             Return False
         End If
 
-        m_sHelperAction = (Args.GetValue(1)).ToString.ToLower
+        m_sHelperAction = Args(1).ToLower
 
         If m_sHelperAction = m_sPRINT Then
 
@@ -170,14 +170,14 @@ Module Module1
                 Return False
             End If
 
-            m_sPPTFile = Args.GetValue(2)
-            m_sPrinterName = Args.GetValue(3)
-            m_nCopiesToPrint = Convert.ToInt32(Args.GetValue(4))
+            m_sPPTFile = Args(2)
+            m_sPrinterName = Args(3)
+            m_nCopiesToPrint = Convert.ToInt32(Args(4))
             ' The collate and overwrite flags are read as integers, so any non-zero value means
             ' True.
-            m_bCollatePrintedCopies = Convert.ToBoolean(Convert.ToInt32(Args.GetValue(5)))
-            m_PagesRange.Add(Args.GetValue(6))
-            m_sLogFilePath = (Args.GetValue(7)).ToString.ToLower
+            m_bCollatePrintedCopies = Convert.ToBoolean(Convert.ToInt32(Args(5)))
+            m_PagesRange.Add(Args(6))
+            m_sLogFilePath = Args(7).ToLower
 
             _rc = True
         ElseIf m_sHelperAction = m_sCONVERT Then
@@ -187,12 +187,12 @@ Module Module1
                 Return False
             End If
 
-            m_sPPTFile = Args.GetValue(2)
-            m_sOutputFMT = (Args.GetValue(3)).ToLower
-            m_PagesRange.Add(Args.GetValue(4))
-            m_sOutputFilePath = Args.GetValue(5)
-            m_bOverwriteExistingFile = Convert.ToBoolean(Convert.ToInt32(Args.GetValue(6)))
-            m_sLogFilePath = (Args.GetValue(7)).ToString.ToLower
+            m_sPPTFile = Args(2)
+            m_sOutputFMT = Args(3).ToLower
+            m_PagesRange.Add(Args(4))
+            m_sOutputFilePath = Args(5)
+            m_bOverwriteExistingFile = Convert.ToBoolean(Convert.ToInt32(Args(6)))
+            m_sLogFilePath = Args(7).ToLower
 
             _rc = True
 
