@@ -55,22 +55,22 @@ Module Module1
         'Parsing parameters
         Dim Params() As String = System.Environment.GetCommandLineArgs()
         If Params.Length < 2 Then CloseApp()
-        If Params.GetValue(1).ToString().ToLower() <> "print" Then CloseApp()
+        If Params(1).ToLower() <> "print" Then CloseApp()
 
         ' Index 0 is the executable, so nine entries run from the "print" verb to the log path.
         If Params.Length < 9 Then CloseApp()
 
-        Dim sAppPath As String = CType(Params.GetValue(2), String), _
-            sPrinterName As String = CType(Params.GetValue(3), String), nRepeatPrintCount As Integer, _
+        Dim sAppPath As String = Params(2), _
+            sPrinterName As String = Params(3), nRepeatPrintCount As Integer, _
             nPageFirst As Integer, _
             bUsePrinting As Integer, ver As PagesRangeType
 
         ' Non-numeric text throws here, and nothing in Main catches it.
-        nRepeatPrintCount = Convert.ToInt32(Params.GetValue(4))
-        nPageFirst = Convert.ToInt32(Params.GetValue(5))
-        bUsePrinting = Convert.ToInt32(Params.GetValue(6))
-        ver.LoadFromString(Params.GetValue(7).ToString().ToLower())
-        sLogFilePath = Params.GetValue(8).ToString().ToLower()
+        nRepeatPrintCount = Convert.ToInt32(Params(4))
+        nPageFirst = Convert.ToInt32(Params(5))
+        bUsePrinting = Convert.ToInt32(Params(6))
+        ver.LoadFromString(Params(7).ToLower())
+        sLogFilePath = Params(8).ToLower()
 
         'Printing via Acrobat+Acrobat JS
         Dim d As Object, AcroApp As Object
