@@ -60,34 +60,34 @@ Module Module1
         ' Index 0 is the executable, so nine entries run from the "print" verb to the log path.
         If Params.Length < 9 Then CloseApp()
 
-        Dim sAppPath As String = Params(2), _
+        Dim sPdfFilePath As String = Params(2), _
             sPrinterName As String = Params(3), nRepeatPrintCount As Integer, _
             nPageFirst As Integer, _
-            bUsePrinting As Integer, ver As PagesRangeType
+            bPrintAsImage As Integer, pagesRange As PagesRangeType
 
         ' Non-numeric text throws here, and nothing in Main catches it.
         nRepeatPrintCount = Convert.ToInt32(Params(4))
         nPageFirst = Convert.ToInt32(Params(5))
-        bUsePrinting = Convert.ToInt32(Params(6))
-        ver.LoadFromString(Params(7).ToLower())
+        bPrintAsImage = Convert.ToInt32(Params(6))
+        pagesRange.LoadFromString(Params(7).ToLower())
         sLogFilePath = Params(8).ToLower()
 
         'Printing via Acrobat+Acrobat JS
-        Dim d As Object, AcroApp As Object
+        Dim avDoc As Object, AcroApp As Object
         AcroApp = CreateObject("AcroExch.App")
         AcroApp.Hide()
 
         'Open file
-        d = CreateObject("AcroExch.AVDoc")
-        If d.Open(sAppPath, "") = True Then
+        avDoc = CreateObject("AcroExch.AVDoc")
+        If avDoc.Open(sPdfFilePath, "") = True Then
             'Get pages count
-            Dim docJS As Object, docPageCount As Object
+            Dim pdDoc As Object, docPageCount As Object
             Try
-                docJS = d.GetPDDoc()
-                docPageCount = docJS.GetNumPages()
+                pdDoc = avDoc.GetPDDoc()
+                docPageCount = pdDoc.GetNumPages()
 
                 'Get JS object from document
-                Dim jsObj As Object = docJS.GetJSObject()
+                Dim jsObj As Object = pdDoc.GetJSObject()
 
                 'Set parameters for printing
                 Dim printParams As Object = jsObj.getPrintParams()
@@ -99,7 +99,7 @@ Module Module1
                 'Use postscript
                 printParams.printAsImage = False
                 'Rasterize pages
-                If bUsePrinting <> 0 Then
+                If bPrintAsImage <> 0 Then
                     printParams.printAsImage = True
                     printParams.bitmapDPI = 600
                 End If
@@ -107,7 +107,7 @@ Module Module1
                 printParams.printerName = sPrinterName
 
                 'Pass page range
-                If ver.bPrintAll = True Then
+                If pagesRange.bPrintAll = True Then
                     printParams.firstPage = 0
                     ' Pages are zero-based: a 5-page file prints pages 0 to 4.
                     printParams.lastPage = docPageCount - 1
@@ -126,9 +126,9 @@ Module Module1
                                 & ex.Message + "'")
             End Try
 
-            d.Close(True)
-            d = Nothing
-            docJS = Nothing
+            avDoc.Close(True)
+            avDoc = Nothing
+            pdDoc = Nothing
         End If
 
         AcroApp.Exit()
